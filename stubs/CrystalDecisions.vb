@@ -40,7 +40,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
     Public Class ReportDocument
         Private Const LinesPerPage As Integer = 64
-        Private Shared ReadOnly Latin1 As Text.Encoding = Text.Encoding.GetEncoding("iso-8859-1")
         Private source As DataSet
         Public ReadOnly Property PrintOptions As New PrintOptions
         Public ReadOnly Property ExportOptions As New CrystalDecisions.Shared.ExportOptions
@@ -66,6 +65,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Next
                 pages.Add(page.Append("ET").ToString)
             Next
+            ' Latin-1 writes one byte a character, so lengths and offsets are counted in characters.
             ' Objects: 1 catalog, 2 pages, 3 font, then a page and its content for each page.
             Dim objects As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>", "",
                 "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>"}
@@ -73,22 +73,22 @@ Namespace CrystalDecisions.CrystalReports.Engine
             For Each content As String In pages
                 kids.Add(objects.Count + 1 & " 0 R")
                 objects.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 3 0 R >> >> /Contents " & objects.Count + 2 & " 0 R >>")
-                objects.Add("<< /Length " & Latin1.GetByteCount(content) & " >>" & vbLf & "stream" & vbLf & content & vbLf & "endstream")
+                objects.Add("<< /Length " & content.Length & " >>" & vbLf & "stream" & vbLf & content & vbLf & "endstream")
             Next
             objects(1) = "<< /Type /Pages /Kids [" & String.Join(" ", kids) & "] /Count " & kids.Count & " >>"
             Dim pdf As New Text.StringBuilder("%PDF-1.4" & vbLf)
             Dim offsets As New List(Of Integer)
             For i As Integer = 0 To objects.Count - 1
-                offsets.Add(Latin1.GetByteCount(pdf.ToString))
+                offsets.Add(pdf.Length)
                 pdf.Append(i + 1 & " 0 obj" & vbLf & objects(i) & vbLf & "endobj" & vbLf)
             Next
-            Dim xref As Integer = Latin1.GetByteCount(pdf.ToString)
+            Dim xref As Integer = pdf.Length
             pdf.Append("xref" & vbLf & "0 " & objects.Count + 1 & vbLf & "0000000000 65535 f " & vbLf)
             For Each offset As Integer In offsets
                 pdf.Append(offset.ToString("D10") & " 00000 n " & vbLf)
             Next
             pdf.Append("trailer" & vbLf & "<< /Size " & objects.Count + 1 & " /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
-            IO.File.WriteAllBytes(CType(options.DestinationOptions, CrystalDecisions.Shared.DiskFileDestinationOptions).DiskFileName, Latin1.GetBytes(pdf.ToString))
+            IO.File.WriteAllBytes(CType(options.DestinationOptions, CrystalDecisions.Shared.DiskFileDestinationOptions).DiskFileName, Text.Encoding.GetEncoding("iso-8859-1").GetBytes(pdf.ToString))
         End Sub
     End Class
 End Namespace

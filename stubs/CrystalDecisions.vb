@@ -52,6 +52,15 @@ Namespace CrystalDecisions.CrystalReports.Engine
             source = dataSet
         End Sub
 
+        ' Releases the report's data.
+        Public Sub Close()
+            source = Nothing
+        End Sub
+
+        Public Sub Dispose()
+            Close()
+        End Sub
+
         Public Sub Export(ByVal options As CrystalDecisions.Shared.ExportOptions)
             Dim lines As New List(Of String)
             For Each row As DataRow In source.Tables(0).Rows

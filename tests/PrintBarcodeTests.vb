@@ -55,33 +55,38 @@ Public Class PrintBarcodeTests
 
     <Fact>
     Public Sub PrintsTheLabelsTwoToARowAndDropsTheTable()
-        MakeLabelTable("tmpPrintJob", {2, 1, 2})
+        MakeLabelTable("dummyPrintJob", {2, 1, 2})
         Dim contentType As String = Nothing
-        Dim text As String = Print("tmpPrintJob", contentType)
+        Dim text As String = Print("dummyPrintJob", contentType)
         Assert.StartsWith("Application/pdf", contentType)
         Dim label1 As String = "901 T-901 Test part 1 Test part 1 *T-901* 0 LOT-1"
         Dim label2 As String = "902 T-902 Test part 2 Test part 2 *T-902* 0 LOT-2"
         Dim label3 As String = "903 T-903 Test part 3 Test part 3 *T-903* 0 LOT-3"
         Assert.Equal({label1 & " " & label1, label2 & " " & label3, label3}, Lines(text))
-        Assert.False(TableExists("tmpPrintJob"))
+        Assert.False(TableExists("dummyPrintJob"))
+        ' A last material with no labels keeps the label before it.
+        MakeLabelTable("dummyPrintJob", {1, 0})
+        Assert.Equal({label1}, Lines(Print("dummyPrintJob", contentType)))
     End Sub
 
     <Fact>
-    Public Sub NameThatIsNotAPlainIdentifierIsNeitherQueriedNorDropped()
-        MakeLabelTable("tmp-print-job", {1})
-        Dim contentType As String = Nothing
-        Dim text As String = Print("tmp-print-job", contentType)
-        Assert.StartsWith("Application/pdf", contentType)
-        Assert.Empty(Lines(text))
-        Assert.True(TableExists("tmp-print-job"))
-        Execute("DROP TABLE `tmp-print-job`")
+    Public Sub NameThatIsNotAPlainDummyIdentifierIsNeitherQueriedNorDropped()
+        For Each name As String In {"dummy-print-job", "PrintJob"}
+            MakeLabelTable(name, {1})
+            Dim contentType As String = Nothing
+            Dim text As String = Print(name, contentType)
+            Assert.StartsWith("Application/pdf", contentType)
+            Assert.Empty(Lines(text))
+            Assert.True(TableExists(name))
+            Execute("DROP TABLE `" & name & "`")
+        Next
     End Sub
 
     <Fact>
     Public Sub MissingTableShowsTheErrorOnThePage()
         Dim contentType As String = Nothing
-        Dim text As String = Print("tmpNoSuchTable", contentType)
+        Dim text As String = Print("dummyNoSuchTable", contentType)
         Assert.StartsWith("text/html", contentType)
-        Assert.Contains("tmpnosuchtable&#39; doesn&#39;t exist", text.ToLowerInvariant())
+        Assert.Contains("dummynosuchtable&#39; doesn&#39;t exist", text.ToLowerInvariant())
     End Sub
 End Class

@@ -80,7 +80,7 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
             ds = GenarateDataset(Request.QueryString("dummyTabaleBarcodeInfo"))
 
 
-            Dim outputFilepath As String = encTempDir & "/" & "PrintBarcode_" & DateTime.Now.ToString("yyyyMMddHHmmss", InvC) & ".pdf"
+            Dim outputFilepath As String = encTempDir & "/" & "PrintBarcode_" & DateTime.Now.ToString("yyyyMMddHHmmss", InvC) & "_" & Guid.NewGuid().ToString("N") & ".pdf"
 
             Dim myReportDocument As New ReportDocument
             myReportDocument.Load(crPath)
@@ -118,10 +118,13 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
 
             'Export the report.
             myReportDocument.Export(myExportOptions)
+            myReportDocument.Close()
+            myReportDocument.Dispose()
 
             Response.ContentType = "Application/pdf"
             Dim filePath As String = outputFilepath
-            Response.WriteFile(filePath)
+            Response.WriteFile(filePath, True)
+            File.Delete(filePath)
 
             Response.End()
 
@@ -238,8 +241,8 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
 
         Dim dtTmp As New DataTable
 
-        ' The table name cannot be passed as a parameter, so only plain identifiers are accepted
-        Dim isValidTableName As Boolean = Not String.IsNullOrEmpty(dummyTabaleBarcodeInfo) AndAlso Regex.IsMatch(dummyTabaleBarcodeInfo, "^[A-Za-z0-9_]+$")
+        ' The table name cannot be passed as a parameter, so only plain identifiers that begin with dummy, as the caller's dummy tables do, are accepted
+        Dim isValidTableName As Boolean = Not String.IsNullOrEmpty(dummyTabaleBarcodeInfo) AndAlso Regex.IsMatch(dummyTabaleBarcodeInfo, "^dummy[A-Za-z0-9_]+$", RegexOptions.IgnoreCase)
 
         Dim Sql As String = ""
         Sql = "SELECT * FROM " & dummyTabaleBarcodeInfo & " m INNER JOIN Materials b ON m.MaterialID=b.MaterialID"
@@ -387,6 +390,9 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
 
                 Next
             Next
+            If has2row AndAlso dr.RowState = DataRowState.Detached Then
+                dt.Rows.Add(dr)
+            End If
         End If
 
         Meta_Dataset.Tables.Add(dt)

@@ -53,12 +53,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Sub
 
         ' Releases the report's data.
-        Public Sub Close()
-            source = Nothing
-        End Sub
-
         Public Sub Dispose()
-            Close()
+            source = Nothing
         End Sub
 
         Public Sub Export(ByVal options As CrystalDecisions.Shared.ExportOptions)

@@ -118,7 +118,6 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
 
             'Export the report.
             myReportDocument.Export(myExportOptions)
-            myReportDocument.Close()
             myReportDocument.Dispose()
 
             Response.ContentType = "Application/pdf"

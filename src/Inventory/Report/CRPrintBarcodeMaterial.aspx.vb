@@ -167,14 +167,12 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
             If pd.PrinterSettings.PaperSizes(i).PaperName = sizeName Then
 
                 Dim pType As Type
-                Dim m1 As Reflection.FieldInfo
-                Dim m3 As Object
+                Dim kindField As Reflection.FieldInfo
 
 
                 pType = pd.PrinterSettings.PaperSizes(i).GetType
-                m1 = pType.GetField("kind", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                m3 = m1.GetValue(pd.PrinterSettings.PaperSizes(i))
-                paperKind = m3
+                kindField = pType.GetField("kind", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                paperKind = kindField.GetValue(pd.PrinterSettings.PaperSizes(i))
                 Exit For
             End If
         Next

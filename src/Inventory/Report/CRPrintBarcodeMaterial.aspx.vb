@@ -250,14 +250,14 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
 
         Dim p As Integer = 1
         Dim has2row As Boolean = False
-        Dim ic2 As Integer = 0
+        Dim rowNumber As Integer = 0
         If dtTmp.Rows.Count > 0 Then
             For i As Integer = 0 To dtTmp.Rows.Count - 1
                 Dim qtyset As Integer = 0
                 qtyset = dtTmp.Rows(i).Item("qty")
                 For j As Integer = 1 To qtyset
 
-                    ic2 = i + 1
+                    rowNumber = i + 1
                     If has2row = False Then
                         dr = dt.NewRow
                     End If
@@ -314,11 +314,11 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
                         End If
 
                         If j = 1 Then
-                            If j = qtyset AndAlso ic2 = dtTmp.Rows.Count Then
+                            If j = qtyset AndAlso rowNumber = dtTmp.Rows.Count Then
                                 dt.Rows.Add(dr)
                             End If
                         ElseIf j = qtyset Then
-                            If ic2 = dtTmp.Rows.Count Then
+                            If rowNumber = dtTmp.Rows.Count Then
                                 dt.Rows.Add(dr)
                             End If
                         Else

@@ -121,9 +121,8 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
             myReportDocument.Dispose()
 
             Response.ContentType = "Application/pdf"
-            Dim filePath As String = outputFilepath
-            Response.WriteFile(filePath, True)
-            File.Delete(filePath)
+            Response.WriteFile(outputFilepath, True)
+            File.Delete(outputFilepath)
 
             Response.End()
 

@@ -50,7 +50,6 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
     End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim docData As POSInventoryPOROModule.Document_Data
         Try
             objCnn = objDB.EstablishConnection()
 
@@ -68,8 +67,6 @@ Partial Class Inventory_Report_CRPrintBarcodeMaterial
 
             pms_url = "&LangID=" & langID & "&StaffID=" & staffID & "&StaffRoleID=" & staffRoleID & "&InvenID=" & Request.QueryString("InvenID") & ""
 
-            Dim strDocID As String = ""
-            Dim convertBmp As Bitmap
             Dim encTempDir As String = Server.MapPath("~/App_Data//Temp")                        'File Dir
 
             If (Not Directory.Exists(encTempDir)) Then
